@@ -16,7 +16,12 @@ Public Module DownloadServer
             Sub()
                 Try
                     Do
-                        Serve(listener.AcceptTcpClient(), folder)
+                        Dim client As Net.Sockets.TcpClient = listener.AcceptTcpClient()
+                        Try
+                            Serve(client, folder)
+                        Catch ex As Exception
+                            'A broken request ends its own connection only.
+                        End Try
                     Loop
                 Catch ex As Net.Sockets.SocketException
                     'The listener was stopped.
