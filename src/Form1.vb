@@ -64,7 +64,7 @@ Public Class Form1
                 Dim time6 As String = Format(Now, "Hmm")
                 Dim op As String = date5 + "@" + time6
                 Dim backupname2 As String = backupname
-                If My.Computer.FileSystem.FileExists(appdata & "\.minecraft\screenshots\*.tga") Then
+                If Dir(appdata & "\.minecraft\screenshots\*.tga") <> "" Then
                     Kill(appdata & "\.minecraft\screenshots\*.tga")
                 End If
                 Dim zipPath As String = "C:\Minecraft_Backup\" & op & " (" & backupname2 & ").zip"
@@ -102,6 +102,7 @@ Public Class Form1
             Catch ex As Exception
                 Label2.Text = ""
                 tempclear()
+                MsgBox(ex.Message)
                 Exit Sub
             End Try
             Me.Refresh()
@@ -240,13 +241,13 @@ Public Class Form1
             Dim filename2 As String = ""
             Dim reallysure As MsgBoxResult = MsgBox("Are you sure you wish to restore to earlier backup?", MsgBoxStyle.YesNo)
             If reallysure = MsgBoxResult.Yes Then
-                If My.Computer.FileSystem.DirectoryExists(mods1Path) Then
-                    My.Computer.FileSystem.DeleteDirectory(mods1Path, FileIO.DeleteDirectoryOption.DeleteAllContents)
-                    My.Computer.FileSystem.CreateDirectory(mods1Path)
-                End If
                 If TextBox1.Text = "" Then
                     MsgBox("Please select a backup before trying to restore.")
                     Exit Sub
+                End If
+                If My.Computer.FileSystem.DirectoryExists(mods1Path) Then
+                    My.Computer.FileSystem.DeleteDirectory(mods1Path, FileIO.DeleteDirectoryOption.DeleteAllContents)
+                    My.Computer.FileSystem.CreateDirectory(mods1Path)
                 End If
                 Label3.Text = "Please Wait... Restoring"
                 Label3.Refresh()

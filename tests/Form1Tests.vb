@@ -82,7 +82,7 @@ Public Class Form1Tests
         Dim jarBefore As Byte() = IO.File.ReadAllBytes(jar)
         Using form As Form1 = Start(), answers As New MsgBoxAnswers(DialogResult.No)
             Click(form, "Button1")
-            Assert.Equal({"Backup Minecraft before installing mod?"}, answers.Shown)
+            Assert.Equal({"Backup Minecraft before installing mod?", "The remote server returned an error: (404) Not Found."}, answers.Shown)
             Assert.Equal("", Find(Of Label)(form, "Label2").Text)
         End Using
         Assert.Equal(jarBefore, IO.File.ReadAllBytes(jar))
@@ -148,7 +148,7 @@ Public Class Form1Tests
                 Click(form, "Button2")
                 Assert.Equal("Please select a backup before trying to restore.", answers.Shown.Last())
             End Using
-            Assert.False(IO.File.Exists(newMod))
+            Assert.True(IO.File.Exists(newMod))
             Assert.False(IO.File.Exists(IO.Path.Combine(minecraft, "options.txt")))
 
             textBox1.Text = backup
@@ -158,6 +158,7 @@ Public Class Form1Tests
             End Using
             Assert.Equal("", textBox1.Text)
         End Using
+        Assert.False(IO.File.Exists(newMod))
         Assert.Equal("options.txt", IO.File.ReadAllText(IO.Path.Combine(minecraft, "options.txt")))
         Assert.Equal("mods/saved.txt", IO.File.ReadAllText(IO.Path.Combine(minecraft, "mods", "saved.txt")))
     End Sub
