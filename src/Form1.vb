@@ -133,8 +133,8 @@ Public Class Form1
             ProgressBar1.Value = 40
             If My.Computer.FileSystem.DirectoryExists(classPath) Then
                 Dim copyDirInfo As New IO.DirectoryInfo(classPath)
-                Dim fsinfos2() As IO.FileSystemInfo = copyDirInfo.GetFileSystemInfos()
-                For Each fsinfo As IO.FileSystemInfo In fsinfos2
+                Dim fsinfos() As IO.FileSystemInfo = copyDirInfo.GetFileSystemInfos()
+                For Each fsinfo As IO.FileSystemInfo In fsinfos
                     Dim name As String = IO.Path.Combine(class1Path, fsinfo.Name)
                     If TypeOf fsinfo Is IO.FileInfo Then
                         IO.File.Copy(fsinfo.FullName, name, True)
@@ -150,28 +150,28 @@ Public Class Form1
                 My.Computer.FileSystem.CreateDirectory(mods1Path)
             End If
             If My.Computer.FileSystem.DirectoryExists(modsPath) Then
-                Dim copyDirInfo1 As New IO.DirectoryInfo(modsPath)
-                Dim fsinfos3() As IO.FileSystemInfo = copyDirInfo1.GetFileSystemInfos()
-                For Each fsinfo1 As IO.FileSystemInfo In fsinfos3
-                    Dim name1 As String = IO.Path.Combine(mods1Path, fsinfo1.Name)
-                    If TypeOf fsinfo1 Is IO.FileInfo Then
-                        IO.File.Copy(fsinfo1.FullName, name1, True)
+                Dim copyDirInfo As New IO.DirectoryInfo(modsPath)
+                Dim fsinfos() As IO.FileSystemInfo = copyDirInfo.GetFileSystemInfos()
+                For Each fsinfo As IO.FileSystemInfo In fsinfos
+                    Dim name As String = IO.Path.Combine(mods1Path, fsinfo.Name)
+                    If TypeOf fsinfo Is IO.FileInfo Then
+                        IO.File.Copy(fsinfo.FullName, name, True)
                     Else
-                        My.Computer.FileSystem.CopyDirectory(fsinfo1.FullName, name1, True)
+                        My.Computer.FileSystem.CopyDirectory(fsinfo.FullName, name, True)
                     End If
                 Next
             End If
             Label2.Refresh()
             Label2.Text = "Adding mods files"
             If My.Computer.FileSystem.DirectoryExists(resPath) Then
-                Dim copyDirInfo10 As New IO.DirectoryInfo(resPath)
-                Dim fsinfos13() As IO.FileSystemInfo = copyDirInfo10.GetFileSystemInfos()
-                For Each fsinfo10 As IO.FileSystemInfo In fsinfos13
-                    Dim name19 As String = IO.Path.Combine(res1Path, fsinfo10.Name)
-                    If TypeOf fsinfo10 Is IO.FileInfo Then
-                        IO.File.Copy(fsinfo10.FullName, name19, True)
+                Dim copyDirInfo As New IO.DirectoryInfo(resPath)
+                Dim fsinfos() As IO.FileSystemInfo = copyDirInfo.GetFileSystemInfos()
+                For Each fsinfo As IO.FileSystemInfo In fsinfos
+                    Dim name As String = IO.Path.Combine(res1Path, fsinfo.Name)
+                    If TypeOf fsinfo Is IO.FileInfo Then
+                        IO.File.Copy(fsinfo.FullName, name, True)
                     Else
-                        My.Computer.FileSystem.CopyDirectory(fsinfo10.FullName, name19, True)
+                        My.Computer.FileSystem.CopyDirectory(fsinfo.FullName, name, True)
                     End If
                 Next
             End If
@@ -181,14 +181,14 @@ Public Class Form1
             ProgressBar1.Value = 65
 
             If My.Computer.FileSystem.DirectoryExists(minecraftPath) Then
-                Dim copyDirInfo11 As New IO.DirectoryInfo(minecraftPath)
-                Dim fsinfos14() As IO.FileSystemInfo = copyDirInfo11.GetFileSystemInfos()
-                For Each fsinfo11 As IO.FileSystemInfo In fsinfos14
-                    Dim name13 As String = IO.Path.Combine(minecraft1Path, fsinfo11.Name)
-                    If TypeOf fsinfo11 Is IO.FileInfo Then
-                        IO.File.Copy(fsinfo11.FullName, name13, True)
+                Dim copyDirInfo As New IO.DirectoryInfo(minecraftPath)
+                Dim fsinfos() As IO.FileSystemInfo = copyDirInfo.GetFileSystemInfos()
+                For Each fsinfo As IO.FileSystemInfo In fsinfos
+                    Dim name As String = IO.Path.Combine(minecraft1Path, fsinfo.Name)
+                    If TypeOf fsinfo Is IO.FileInfo Then
+                        IO.File.Copy(fsinfo.FullName, name, True)
                     Else
-                        My.Computer.FileSystem.CopyDirectory(fsinfo11.FullName, name13, True)
+                        My.Computer.FileSystem.CopyDirectory(fsinfo.FullName, name, True)
                     End If
                 Next
             End If
