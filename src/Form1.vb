@@ -60,19 +60,18 @@ Public Class Form1
                 If Not IO.Directory.Exists("C:\Minecraft_Backup\") Then
                     IO.Directory.CreateDirectory("C:\Minecraft_Backup\")
                 End If
-                Dim date5 As String = Format(Now(), "dd-MM-yyyy")
-                Dim time6 As String = Format(Now, "Hmm")
-                Dim op As String = date5 + "@" + time6
-                Dim backupname2 As String = backupname
+                Dim backupDate As String = Format(Now(), "dd-MM-yyyy")
+                Dim backupTime As String = Format(Now, "Hmm")
+                Dim backupStamp As String = backupDate + "@" + backupTime
                 If Dir(appdata & "\.minecraft\screenshots\*.tga") <> "" Then
                     Kill(appdata & "\.minecraft\screenshots\*.tga")
                 End If
-                Dim zipPath As String = "C:\Minecraft_Backup\" & op & " (" & backupname2 & ").zip"
+                Dim zipPath As String = "C:\Minecraft_Backup\" & backupStamp & " (" & backupname & ").zip"
                 Label2.Text = "Creating Backup..."
                 Label2.Refresh()
                 Label2.Text = "Creating Backup.....Please Wait"
-                Dim minecraftBackup201 As New FastZip
-                minecraftBackup201.CreateZip(zipPath, minecraft1Path, True, "")
+                Dim backupZip As New FastZip
+                backupZip.CreateZip(zipPath, minecraft1Path, True, "")
                 MsgBox("A backup of your Minecraft has been created." & vbCrLf & vbCrLf & "It can be found by going to C:\Minecraft_Backup")
                 Label2.Text = "Backup Created"
                 Label2.Refresh()
@@ -236,9 +235,6 @@ Public Class Form1
 
     Private Sub Button2_Click(sender As Object, e As EventArgs) Handles Button2.Click
         Try
-            Dim appdata1 As String = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData)
-            Dim minecraftBackup1 As String = appdata1 & "\.minecraft"
-            Dim filename2 As String = ""
             Dim reallysure As MsgBoxResult = MsgBox("Are you sure you wish to restore to earlier backup?", MsgBoxStyle.YesNo)
             If reallysure = MsgBoxResult.Yes Then
                 If TextBox1.Text = "" Then
@@ -253,9 +249,8 @@ Public Class Form1
                 Label3.Refresh()
                 Label3.Text = "Please Wait... Restoring"
 
-                filename2 = TextBox1.Text
-                Dim backupfile4 As New FastZip
-                backupfile4.ExtractZip(filename2, minecraft1Path, "")
+                Dim backupZip As New FastZip
+                backupZip.ExtractZip(TextBox1.Text, minecraft1Path, "")
                 Beep()
                 MsgBox("Your backup has been restored.")
                 TextBox1.Text = ""
