@@ -280,10 +280,9 @@ Public Class Form1
     End Sub
 
     Private Sub BackgroundWorker1_DoWork(ByVal sender As System.Object, ByVal e As System.ComponentModel.DoWorkEventArgs) Handles BackgroundWorker1.DoWork
-        Dim downloadURL As String = aboutdownload
-        Dim Acoount As New Net.WebClient
-        Dim source1 As String = Acoount.DownloadString(downloadURL)
-        Me.BackgroundWorker1.ReportProgress(100, source1)
+        Dim client As New Net.WebClient
+        Dim versionInfo As String = client.DownloadString(aboutdownload)
+        Me.BackgroundWorker1.ReportProgress(100, versionInfo)
         Me.BackgroundWorker1.CancelAsync()
     End Sub
 
