@@ -274,8 +274,8 @@ Public Class Form1
     End Sub
 
     Private Sub Label5_Click(sender As Object, e As EventArgs) Handles Label5.Click
-        If My.Computer.FileSystem.DirectoryExists("C:\Minecraft_Backup") Then
-            System.Diagnostics.Process.Start("C:\Minecraft_Backup")
+        If My.Computer.FileSystem.DirectoryExists(minecraftBackup) Then
+            System.Diagnostics.Process.Start(minecraftBackup)
         End If
     End Sub
 
@@ -297,18 +297,18 @@ Public Class Form1
         OpenFileDialog.FilterIndex = 1
         OpenFileDialog.RestoreDirectory = True
         If OpenFileDialog.ShowDialog() = Windows.Forms.DialogResult.OK Then
-            TextBox1.Text = (OpenFileDialog.FileName)
+            TextBox1.Text = OpenFileDialog.FileName
         End If
     End Sub
 
     Private Sub emptymodschck_CheckedChanged(sender As Object, e As EventArgs) Handles emptymodschck.CheckedChanged
         If emptymodschck.Checked = True Then
-            MsgBox("Checking this box will delete all files in the mods folder!", 48)
+            MsgBox("Checking this box will delete all files in the mods folder!", MsgBoxStyle.Exclamation)
         End If
     End Sub
     Private Sub emptyconfigchck_CheckedChanged(sender As Object, e As EventArgs) Handles emptyconfigchck.CheckedChanged
         If emptyconfigchck.Checked = True Then
-            MsgBox("Checking this box will delete all files in the config folder!", 48)
+            MsgBox("Checking this box will delete all files in the config folder!", MsgBoxStyle.Exclamation)
         End If
     End Sub
 End Class
